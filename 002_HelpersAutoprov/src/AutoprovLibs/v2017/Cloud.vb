@@ -273,7 +273,7 @@ Namespace AutoprovLibs.v2017
                 End If
 
                 Dim profile = HelpersAutoprov.Profiles.GetProfile(licensingData.SchemeGUID)
-                If profile.Scheme.GUID = "" Then
+                If profile Is Nothing OrElse profile.Scheme.GUID = "" Then
                     exceptions.Add(New [Exception] With {.Code = [Exception].ExceptionCode.Scheme_not_found})
                 ElseIf profile.Scheme.active = False Then
                     exceptions.Add(New [Exception] With {.Code = [Exception].ExceptionCode.Scheme_not_active})
