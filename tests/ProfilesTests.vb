@@ -3,8 +3,13 @@ Imports Xunit
 
 Public Class ProfilesTests
 
+    ' An HttpContext changes the configuration of its application domain, so this runs in its own.
     <Fact>
     Public Sub ProfilesFromSchemesAndParams()
+        AppDomain.CreateDomain("profiles", Nothing, AppDomain.CurrentDomain.SetupInformation).DoCallBack(AddressOf Profiles)
+    End Sub
+
+    Private Shared Sub Profiles()
         Dim schemes As New DataTable
         schemes.Columns.Add("GUID")
         schemes.Columns.Add("active", GetType(Integer))
