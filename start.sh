@@ -22,10 +22,13 @@ site=$root/run/$name
 stop "$name"
 mkdir -p run
 
-dotnet build 002_HelpersAutoprov/src/App.vbproj -o run/build -v quiet -nologo
+dotnet build 003_part/src/App.vbproj -o run/build -v quiet -nologo
+dotnet build stubs/SignIn/SignIn.vbproj -o run/build -v quiet -nologo
 rm -rf "$site"
 mkdir -p "$site/bin"
-cp -r 002_HelpersAutoprov/web/. "$site/"
+cp -r 002_HelpersAutoprov/web/. 003_part/web/. "$site/"
+cp stubs/SignIn/signin.ashx "$site/"
+cp /usr/share/javascript/jquery/jquery.min.js "$site/js/"
 cp run/build/*.dll "$site/bin/"
 sed -i "s/Database=autoprov;/Database=autoprov_$name;/" "$site/web.config"
 

@@ -12,6 +12,7 @@ Public Class CloudFixture
     End Sub
 End Class
 
+<Collection("main")>
 Public Class CloudTests
     Implements IClassFixture(Of CloudFixture)
 

@@ -126,7 +126,16 @@ Public Class SyncTests
 
     <Fact>
     Public Sub AnsweringSideErrors()
-        Assert.Equal({SyncError.Server_license_could_not_be_loaded}, ErrorsOf(Post(8080, Request("B", "A"), "")))
+        Dim licenceB = IO.Path.Combine(Site("b"), "config", XLicense.FileName)
+        Dim text = IO.File.ReadAllText(licenceB)
+        IO.File.Delete(licenceB)
+        Restart("b", 8082)
+        Try
+            Assert.Equal({SyncError.Server_license_could_not_be_loaded}, ErrorsOf(Post(8082, Request("A", "B"), "")))
+        Finally
+            IO.File.WriteAllText(licenceB, text)
+            Restart("b", 8082)
+        End Try
         Assert.Equal({SyncError.Empty_input_stream_incomming}, ErrorsOf(Post(8081, {})))
         Assert.Equal({SyncError.Could_not_convert_incoming_data_to_SyncRequest_object}, ErrorsOf(Post(8081, Request("B", "A", saltKey:="other"))))
         Assert.Equal({SyncError.Target_server_does_not_match}, ErrorsOf(Post(8081, Request("B", "B"))))

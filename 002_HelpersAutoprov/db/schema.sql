@@ -58,3 +58,35 @@ CREATE TABLE license_codes_phone_ids_deleted (
 
 CREATE TRIGGER license_codes_phone_ids_after_delete AFTER DELETE ON license_codes_phone_ids
   FOR EACH ROW INSERT INTO license_codes_phone_ids_deleted (GUID, DeletedDate) VALUES (OLD.GUID, NOW());
+
+CREATE TABLE customers (
+  GUID VARCHAR(50) NOT NULL PRIMARY KEY,
+  Company VARCHAR(255) NOT NULL
+);
+
+-- The licence requests of the customers, which the licence calculation counts.
+CREATE TABLE ninja_keys_request_license_history (
+  GUID VARCHAR(50) NOT NULL PRIMARY KEY,
+  CustomerGUID VARCHAR(50) NOT NULL,
+  SchemeGUID VARCHAR(50) NOT NULL,
+  RequestType INT NOT NULL,
+  InvoiceNumber VARCHAR(50) NOT NULL DEFAULT '',
+  CustomerNumber VARCHAR(50) NOT NULL DEFAULT '',
+  Quantity INT NOT NULL DEFAULT 0,
+  LicenseKey VARCHAR(64) NOT NULL DEFAULT '',
+  CreatedDate DATETIME NOT NULL
+);
+
+-- One calculated month of a customer and scheme: its requests (XML) and their summed quantity.
+CREATE TABLE license_calc_hard_copies (
+  GUID VARCHAR(50) NOT NULL PRIMARY KEY,
+  CustomerGUID VARCHAR(50) NOT NULL,
+  CustomerDescription VARCHAR(255) NOT NULL DEFAULT '',
+  SchemeGUID VARCHAR(50) NOT NULL,
+  SchemeDescription VARCHAR(255) NOT NULL DEFAULT '',
+  Year INT NOT NULL,
+  Month INT NOT NULL,
+  Quantity INT NOT NULL,
+  Requests TEXT NOT NULL,
+  CreatedDate DATETIME NOT NULL
+);

@@ -33,3 +33,10 @@ Public Class GlobalApplication
     End Sub
 
 End Class
+
+Namespace ASP
+    ''' <summary>The name the pages give the application class; Mono compiles Global.asax under this name itself.</summary>
+    Public Class global_asax
+        Inherits GlobalApplication
+    End Class
+End Namespace

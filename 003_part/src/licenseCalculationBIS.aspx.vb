@@ -71,6 +71,7 @@ Public Class editor_licensing_licenseCalculationBIS
         End With
 
         DoCalculation()
+        LodJS()
 
     End Sub
 
@@ -178,8 +179,8 @@ Public Class editor_licensing_licenseCalculationBIS
 
         js.Append(crlf & "function doCalculation(){")
 
-        js.AppendFormat(crlf & "  var cid = $('#{0}').val(), cdesc = $('#{0}').html();", dd_customers.ClientID)
-        js.AppendFormat(crlf & "  var sid = $('#{0}').val(), sdesc = $('#{0}').html();", dd_schemes.ClientID)
+        js.AppendFormat(crlf & "  var cid = $('#{0}').val(), cdesc = $('#{0} option:selected').html();", dd_customers.ClientID)
+        js.AppendFormat(crlf & "  var sid = $('#{0}').val(), sdesc = $('#{0} option:selected').html();", dd_schemes.ClientID)
 
         js.Append(crlf & "    var firstDate=null;")
         js.Append(crlf & "    for (var i=0; i<arrFirstEntries.length; i++) if (cid==arrFirstEntries[i].cid && sid==arrFirstEntries[i].sid) firstDate=new Date(arrFirstEntries[i].date);")

@@ -117,6 +117,17 @@ Public Class Enums
         [DEFAULTVALUE] = 5          'Apply parameter if its value is not EMPTY or does not exists, otherwise the default value will be applied
     End Enum
 
+    ''' <summary>The rights an agent holds (SessionVars.SessionAgent.Rights), as PageRights checks them.</summary>
+    Public Enum Rights
+        Calculation_Show = 1
+        Calculation_Edit = 2
+    End Enum
+
+    Public Enum AgentType
+        Agent = 1
+        SuperAdmin = 2
+    End Enum
+
     Public Class Sync
         ''' <summary>
         ''' ReceiveSyncRequest accepts only the two Send types and answers any other value with

@@ -178,6 +178,25 @@ Namespace HelpersObnorelPublic
         End Sub
     End Class
 
+    Public Class PageRights
+        Public Shared Function HasRight(ByVal agent As SessionVars.SessionAgent, ByVal right As HelpersAutoprov.Enums.Rights) As Boolean
+            Return agent.Rights.Contains(right)
+        End Function
+
+        ''' <summary>Without the right to show the page, answers the message alone and ends the response.</summary>
+        Public Shared Function HasPageRights(ByVal agent As SessionVars.SessionAgent, ByVal show As Boolean, ByVal edit As Boolean, ByVal message As String) As Boolean
+            If Not show Then HTTP.ResponseString(message)
+            Return show
+        End Function
+    End Class
+
+    Public Class jQuery
+        ''' <summary>Script of a jQuery GET of url that expects JSON; jsOnData and jsSuccess run with the answer in data.</summary>
+        Public Shared Function jQueryAjax(ByVal url As String, ByVal timeoutSeconds As Integer, ByVal data As String, ByVal jsOnData As String, ByVal jsSuccess As String, ByVal jsError As String) As String
+            Return String.Format("$.ajax({{ url: '{0}', type: 'GET', dataType: 'json', cache: false, timeout: {1}, data: {{ {2} }}, success: function(data) {{ {3} {4} }}, error: function() {{ {5} }} }});", url, timeoutSeconds * 1000, data, jsOnData, jsSuccess, jsError)
+        End Function
+    End Class
+
     ''' <summary>MySQL access over the connection string "autoprov" of the configuration.</summary>
     Public Class SQL2
         Public Enum OrderBY

@@ -55,6 +55,13 @@ Namespace AutoprovLibs.v2
             End Function
         End Class
 
+        Public Class Licensing
+            ''' <summary>The customers that have licence requests in the history (Company, GUID).</summary>
+            Public Shared Function GetRequestCustomers() As DataTable
+                Return SQL2.GetDataTable("SELECT GUID, Company FROM customers WHERE GUID IN (SELECT CustomerGUID FROM ninja_keys_request_license_history) ORDER BY Company")
+            End Function
+        End Class
+
         Public Class Sync
 
             ''' <summary>The licence codes, params and phone ids changed since the stamp; phone ids created before it count as updates.</summary>

@@ -27,6 +27,21 @@ Namespace AutoprovLibs.v2
             End Sub
         End Class
 
+        ''' <summary>config/extern_scheme_definitions.xml: the schemes of each customer (root extern_schemes).</summary>
+        Public Class ExternSchemesDefinition
+            Public Property Customers As New List(Of Customer)
+
+            Public Class Customer
+                Public Property CustomerGUID As String
+                Public Property ExternSchemes As New List(Of ExternScheme)
+
+                Public Class ExternScheme
+                    Public Property SchemeGUID As String
+                    Public Property Description As String
+                End Class
+            End Class
+        End Class
+
         Public Class LicenseCode
             Public Property GUID As String = ""
             Public Property SchemeGUID As String = ""
