@@ -30,7 +30,7 @@ Public Module Server
     Public Function Query(ByVal name As String, ByVal sql As String) As String
         Using c As New MySqlConnection("Server=127.0.0.1;User ID=autoprov;Password=autoprov;Database=autoprov_" & name)
             c.Open()
-            Return CStr(New MySqlCommand(sql, c).ExecuteScalar())
+            Return Convert.ToString(New MySqlCommand(sql, c).ExecuteScalar())
         End Using
     End Function
 
