@@ -2,7 +2,7 @@ Imports System.Web
 
 ''' <summary>
 ''' A calculated month of a customer and scheme, as the licence calculation handlers store and read
-''' it (table license_calc_hard_copies), and the access they share with the page.
+''' it (table license_calc_hard_copies).
 ''' </summary>
 Public Class LicenseCalcHardCopy
     Public Property GUID As String
@@ -24,12 +24,30 @@ Public Class LicenseCalcHardCopy
 
     Public Const RequestsRootName As String = "requests"
 
-    ''' <summary>As the page: an agent with Calculation_Show on a server whose licence enables licensing; else 403.</summary>
-    Public Shared Function Allowed(ByVal context As HttpContext) As Boolean
+End Class
+
+''' <summary>
+''' A handler of the licence calculation page. As the page, it serves only an agent with
+''' Calculation_Show on a server whose licence enables licensing, and answers 403 to others.
+''' </summary>
+Public MustInherit Class LicenseCalcHandler
+    Implements IHttpHandler, SessionState.IRequiresSessionState
+
+    Protected MustOverride Sub Process(ByVal context As HttpContext)
+
+    Public Sub ProcessRequest(ByVal context As HttpContext) Implements IHttpHandler.ProcessRequest
         Dim vars = CType(context.Session("SessionVariables"), SessionVars)
         Dim license = CType(context.Application("AppVarName_License"), HelpersAutoprov.XLicense.Lic)
-        If vars IsNot Nothing AndAlso license IsNot Nothing AndAlso license.Licensing.Enabled AndAlso HelpersObnorelPublic.PageRights.HasRight(vars.agent, HelpersAutoprov.Enums.Rights.Calculation_Show) Then Return True
-        context.Response.StatusCode = 403
-        Return False
-    End Function
+        If vars IsNot Nothing AndAlso license IsNot Nothing AndAlso license.Licensing.Enabled AndAlso HelpersObnorelPublic.PageRights.HasRight(vars.agent, HelpersAutoprov.Enums.Rights.Calculation_Show) Then
+            Process(context)
+        Else
+            context.Response.StatusCode = 403
+        End If
+    End Sub
+
+    Public ReadOnly Property IsReusable As Boolean Implements IHttpHandler.IsReusable
+        Get
+            Return True
+        End Get
+    End Property
 End Class

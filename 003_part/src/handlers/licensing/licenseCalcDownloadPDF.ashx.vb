@@ -4,7 +4,7 @@ Imports PdfSharp.Drawing
 
 ''' <summary>The hard copy with this guid as a PDF: its customer, scheme and month, the month's requests and their sum.</summary>
 Public Class handlers_licensing_licenseCalcDownloadPDF
-    Implements IHttpHandler, SessionState.IRequiresSessionState
+    Inherits LicenseCalcHandler
 
     ''' <summary>PDFsharp takes its fonts from here: DejaVu Sans of Debian's fonts-dejavu-core.</summary>
     Private Class Fonts
@@ -19,8 +19,7 @@ Public Class handlers_licensing_licenseCalcDownloadPDF
         End Function
     End Class
 
-    Public Sub ProcessRequest(ByVal context As HttpContext) Implements IHttpHandler.ProcessRequest
-        If Not LicenseCalcHardCopy.Allowed(context) Then Return
+    Protected Overrides Sub Process(ByVal context As HttpContext)
         Dim copy = Data.DataTableToList(Of LicenseCalcHardCopy)(SQL2.GetDataTable("SELECT * FROM license_calc_hard_copies WHERE GUID=@p0", context.Request("guid"))).FirstOrDefault()
         If copy Is Nothing Then
             context.Response.StatusCode = 404
@@ -55,10 +54,4 @@ Public Class handlers_licensing_licenseCalcDownloadPDF
             context.Response.BinaryWrite(ms.ToArray())
         End Using
     End Sub
-
-    Public ReadOnly Property IsReusable As Boolean Implements IHttpHandler.IsReusable
-        Get
-            Return True
-        End Get
-    End Property
 End Class

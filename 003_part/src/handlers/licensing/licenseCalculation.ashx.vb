@@ -6,10 +6,9 @@ Imports HelpersObnorelPublic
 ''' request history, stores it as a hard copy and answers its GUID, or nothing on failure.
 ''' </summary>
 Public Class handlers_licensing_licenseCalculation
-    Implements IHttpHandler, SessionState.IRequiresSessionState
+    Inherits LicenseCalcHandler
 
-    Public Sub ProcessRequest(ByVal context As HttpContext) Implements IHttpHandler.ProcessRequest
-        If Not LicenseCalcHardCopy.Allowed(context) Then Return
+    Protected Overrides Sub Process(ByVal context As HttpContext)
         Dim q = context.Request.QueryString
         Try
             Dim monthStart As New Date(CInt(q("y")), CInt(q("m")), 1)
@@ -21,10 +20,4 @@ Public Class handlers_licensing_licenseCalculation
         Catch ex As Exception
         End Try
     End Sub
-
-    Public ReadOnly Property IsReusable As Boolean Implements IHttpHandler.IsReusable
-        Get
-            Return True
-        End Get
-    End Property
 End Class
