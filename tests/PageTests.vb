@@ -80,6 +80,9 @@ Public Class PageTests
         Assert.Contains("arrFirstEntries.push({ cid:'C1', sid:'S1', date:'2026-03-01' });", html)
         Assert.Contains("akDialogShow('Select a customer first!', false)", html)
         Assert.Contains("$.ajax({ url: '/handlers/licensing/licenseCalcHardCopies.ashx'", html)
+        ' Each click forgets the hard copies of the previous customer and scheme; descriptions go encoded.
+        Assert.Contains("$('#div_results div').remove(); arrHardCopies = [];", html)
+        Assert.Contains("data: { y:y, m:m, cid:cid, cdesc:cdesc, sid:sid, sdesc:sdesc }", html)
     End Sub
 
     <Fact>
@@ -92,6 +95,8 @@ Public Class PageTests
         Assert.Contains("{""Year"":2026,""Month"":3,""GUID"":""" & guid & """}", b.Get("handlers/licensing/licenseCalcHardCopies.ashx?cid=C1&sid=S1"))
         Assert.StartsWith("%PDF", b.Get(String.Format("handlers/licensing/licenseCalcDownloadPDF.ashx?guid={0}&y=2026&m=3", guid)))
         Assert.Equal("", b.Get("handlers/licensing/licenseCalculation.ashx?y=x&m=3&cid=C1&sid=S1"))
+        guid = b.Get("handlers/licensing/licenseCalculation.ashx?y=2026&m=4&cid=C1&cdesc=Smith+%26+Sons+%3CLtd%3E&sid=S1&sdesc=A%3DB")
+        Assert.Equal("Smith & Sons <Ltd> A=B", Query("main", "SELECT CONCAT(CustomerDescription, ' ', SchemeDescription) FROM license_calc_hard_copies WHERE GUID='" & guid & "'"))
     End Sub
 
 End Class

@@ -151,6 +151,8 @@ Public Class RadGridTests
         Assert.Equal("g2", HelpersLanbeVia.RadGrid.GetKeyValue(inactive, "GUID"))
         Assert.Equal("g1", HelpersLanbeVia.RadGrid.GetKeyValue(New GridEditFormItem(view, 0), "GUID"))
         Assert.Equal("", HelpersLanbeVia.RadGrid.GetKeyValue(New GridDataItem(view, -1), "GUID"))
+        Dim id = Guid.NewGuid()
+        Assert.Equal(id.ToString(), HelpersLanbeVia.RadGrid.GetKeyValue(Item(view, New Hashtable From {{"GUID", id}}), "GUID"))
         Dim ajax As New RadAjaxManager
         For Each it In {active, inactive}
             it.Item("Act").Controls.Add(New ImageButton)

@@ -60,13 +60,13 @@ Public Class RadGrid
             Case TypeOf namingContainer Is GridEditFormItem
                 With CType(namingContainer, GridEditFormItem)
                     If .ItemIndex > -1 Then
-                        gKeyValue = CStr(.OwnerTableView.DataKeyValues(.ItemIndex).Item(guidFiled))
+                        gKeyValue = Convert.ToString(.OwnerTableView.DataKeyValues(.ItemIndex).Item(guidFiled))
                     End If
                 End With
             Case TypeOf namingContainer Is GridDataItem
                 With CType(namingContainer, GridDataItem)
                     If .ItemIndex > -1 Then
-                        gKeyValue = CStr(.OwnerTableView.DataKeyValues(.ItemIndex).Item(guidFiled))
+                        gKeyValue = Convert.ToString(.OwnerTableView.DataKeyValues(.ItemIndex).Item(guidFiled))
                     End If
                 End With
         End Select

@@ -144,7 +144,7 @@ Public Class editor_licensing_licenseCalculationBIS
         js.Append(crlf & "var arrSchemes = new Array();")
         For Each cust As AutoprovLibs.v2.Structures.ExternSchemesDefinition.Customer In ExternSchemeDefinitions.Customers
             For Each extScheme As AutoprovLibs.v2.Structures.ExternSchemesDefinition.Customer.ExternScheme In cust.ExternSchemes
-                js.AppendFormat(crlf & "arrSchemes.push({{ cid:'{0}', sid:'{1}', sdesc:'{2}' }});", cust.CustomerGUID, extScheme.SchemeGUID, extScheme.Description)
+                js.AppendFormat(crlf & "arrSchemes.push({{ cid:'{0}', sid:'{1}', sdesc:'{2}' }});", cust.CustomerGUID, extScheme.SchemeGUID, System.Web.HttpUtility.JavaScriptStringEncode(extScheme.Description))
             Next
         Next
 
@@ -161,14 +161,14 @@ Public Class editor_licensing_licenseCalculationBIS
         js.AppendFormat(crlf & "  $('#{0}').change(function(e){{", dd_customers.ClientID)
         js.Append(crlf & "            dd_schemes.empty();")
         js.Append(crlf & "            dd_schemes.append( $('<option/>') );")
-        js.Append(crlf & "            for (var i=0; i<arrSchemes.length; i++) if (arrSchemes[i].cid == $(this).val()) dd_schemes.append( $('<option/>').val(arrSchemes[i].sid).html(arrSchemes[i].sdesc) );")
+        js.Append(crlf & "            for (var i=0; i<arrSchemes.length; i++) if (arrSchemes[i].cid == $(this).val()) dd_schemes.append( $('<option/>').val(arrSchemes[i].sid).text(arrSchemes[i].sdesc) );")
         js.Append(crlf & "        });")
 
         js.AppendFormat(crlf & "  $('#{0}').click(function(e){{", btn_get.ClientID)
         js.Append(crlf & "            e.preventDefault();")
         js.AppendFormat(crlf & "      if ( $('#{0}').val()=='' ) {{ akDialogShow('Select a customer first!', false); return; }}", dd_customers.ClientID)
         js.AppendFormat(crlf & "      if ( $('#{0}').val()=='' ) {{ akDialogShow('Select a scheme for calculation!', false); return; }}", dd_schemes.ClientID)
-        js.AppendFormat(crlf & "      $('#{0} div').remove();", div_results.ClientID)
+        js.AppendFormat(crlf & "      $('#{0} div').remove(); arrHardCopies = [];", div_results.ClientID)
         LoadJS_AjaxHardCopies(js)
         js.Append(crlf & "        });")
 
@@ -179,11 +179,11 @@ Public Class editor_licensing_licenseCalculationBIS
 
         js.Append(crlf & "function doCalculation(){")
 
-        js.AppendFormat(crlf & "  var cid = $('#{0}').val(), cdesc = $('#{0} option:selected').html();", dd_customers.ClientID)
-        js.AppendFormat(crlf & "  var sid = $('#{0}').val(), sdesc = $('#{0} option:selected').html();", dd_schemes.ClientID)
+        js.AppendFormat(crlf & "  var cid = $('#{0}').val(), cdesc = $('#{0} option:selected').text();", dd_customers.ClientID)
+        js.AppendFormat(crlf & "  var sid = $('#{0}').val(), sdesc = $('#{0} option:selected').text();", dd_schemes.ClientID)
 
         js.Append(crlf & "    var firstDate=null;")
-        js.Append(crlf & "    for (var i=0; i<arrFirstEntries.length; i++) if (cid==arrFirstEntries[i].cid && sid==arrFirstEntries[i].sid) firstDate=new Date(arrFirstEntries[i].date);")
+        js.Append(crlf & "    for (var i=0; i<arrFirstEntries.length; i++) if (cid==arrFirstEntries[i].cid && sid==arrFirstEntries[i].sid) firstDate=new Date(arrFirstEntries[i].date + 'T00:00');")
         js.Append(crlf & "    if (firstDate==null) return;")
 
         js.AppendFormat(crlf & "  var $results = $('#{0}');", div_results.ClientID)
@@ -232,7 +232,7 @@ Public Class editor_licensing_licenseCalculationBIS
         js.Append(crlf & "        type: 'GET',")
         js.Append(crlf & "        async: false,")
         js.AppendFormat(crlf & "  url: '{0}',", ResolveUrl("~/handlers/licensing/licenseCalculation.ashx"))
-        js.Append(crlf & "        data: 'y={0}&m={1}&cid={2}&cdesc={3}&sid={4}&sdesc={5}'.format(y, m, cid, cdesc, sid, sdesc)")
+        js.Append(crlf & "        data: { y:y, m:m, cid:cid, cdesc:cdesc, sid:sid, sdesc:sdesc }")
         js.Append(crlf & "    }).responseText;")
         js.Append(crlf & "}")
 
