@@ -47,7 +47,7 @@ Public Class SyncTests
 
     Private Shared Function Config(ByVal withPhoneLicenses As Boolean) As Structures.Config
         Dim c As New Structures.Config
-        If withPhoneLicenses Then c.ServerSyncs.Add(New Structures.Config.ServerSync With {.Type = 151, .TimeStamp = Now, .BgTaskTimerInMinutes = 15})
+        If withPhoneLicenses Then c.ServerSyncs.Add(New Structures.Config.ServerSync With {.Type = HelpersAutoprov.Enums.Sync.SyncType.PhoneLicenses, .TimeStamp = Now, .BgTaskTimerInMinutes = 15})
         Return c
     End Function
 

@@ -147,10 +147,7 @@ Public Class Enums
             ReceiveOneLicenseSyncResponse = 241
         End Enum
 
-        ''' <summary>
-        ''' dbSync looks up the phone licence ServerSync entry by the literal 151, so this value
-        ''' must stay in step with it.
-        ''' </summary>
+        ''' <summary>The Type of the phone licence entry of the server config's ServerSyncs.</summary>
         Enum SyncType
             PhoneLicenses = 151
         End Enum

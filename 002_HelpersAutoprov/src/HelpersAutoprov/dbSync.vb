@@ -23,14 +23,14 @@ Public Class dbSync
         Public Shared Function SyncLicenses(ByVal xLicense As XLicense.Lic, ByVal config As Structures.Config, ByVal requestTimeout As Integer, requestType As Enums.Sync.RequestType, licenseKey As String) As List(Of Structures.Sync.SyncResult)
             Dim oResults As New List(Of Structures.Sync.SyncResult)
 
-            ' This lower bound is used when no type 151 sync entry exists or a single licence is
-            ' asked for, so all rows qualify.
+            ' This lower bound is used when no phone licence sync entry exists or a single licence
+            ' is asked for, so all rows qualify.
             Dim defaultTimeStamp As DateTime = New DateTime(1899, 12, 31)
 
 
             Dim serverSync As Config.ServerSync
             If requestType = Enums.Sync.RequestType.SendLicensesSyncRequest Then
-                serverSync = config.ServerSyncs.Find(Function(x) x.Type = 151)
+                serverSync = config.ServerSyncs.Find(Function(x) x.Type = Enums.Sync.SyncType.PhoneLicenses)
                 If Not serverSync Is Nothing Then
                     ' Steps back one timer period so the windows overlap instead of leaving a gap.
                     ' Example: stamp 10:00 with a 15 minute timer asks for changes since 09:45.
@@ -118,7 +118,7 @@ Public Class dbSync
             Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12 Or Net.SecurityProtocolType.Tls11
 
             Dim wc As New System.Net.WebClient
-            Dim res2 As Byte() = wc.UploadData(url, "POST", reqBinary)
+            wc.UploadData(url, "POST", reqBinary)
 
 
             'Send the request to the target server
@@ -202,7 +202,7 @@ Public Class dbSync
                         oResult.CountUpdateErrors = countErrors
 
                         'Set timeStamp
-                        Dim serverSync As Config.ServerSync = config.ServerSyncs.Find(Function(x) x.Type = 151)
+                        Dim serverSync As Config.ServerSync = config.ServerSyncs.Find(Function(x) x.Type = Enums.Sync.SyncType.PhoneLicenses)
                         If serverSync Is Nothing Then
                             oResult.Errors.Add(New Structures.Sync.Error(AutoprovLibs.v2.Structures.Sync.ErrorType.Could_not_find_server_sync_type_phone_licences, ""))
                         Else
