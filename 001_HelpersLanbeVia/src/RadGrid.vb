@@ -49,24 +49,24 @@ Public Class RadGrid
 
     ''' <summary>
     ''' Returns "" unless namingContainer is an edit form item or data item with an index of 0 or
-    ''' more. guidFiled must be one of the table view's DataKeyNames.
+    ''' more. guidField must be one of the table view's DataKeyNames.
     ''' </summary>
     Public Shared Function GetKeyValue( _
         ByVal namingContainer As Control, _
-        ByVal guidFiled As String) As String
+        ByVal guidField As String) As String
 
         Dim gKeyValue As String = ""
         Select Case True
             Case TypeOf namingContainer Is GridEditFormItem
                 With CType(namingContainer, GridEditFormItem)
                     If .ItemIndex > -1 Then
-                        gKeyValue = Convert.ToString(.OwnerTableView.DataKeyValues(.ItemIndex).Item(guidFiled))
+                        gKeyValue = Convert.ToString(.OwnerTableView.DataKeyValues(.ItemIndex).Item(guidField))
                     End If
                 End With
             Case TypeOf namingContainer Is GridDataItem
                 With CType(namingContainer, GridDataItem)
                     If .ItemIndex > -1 Then
-                        gKeyValue = Convert.ToString(.OwnerTableView.DataKeyValues(.ItemIndex).Item(guidFiled))
+                        gKeyValue = Convert.ToString(.OwnerTableView.DataKeyValues(.ItemIndex).Item(guidField))
                     End If
                 End With
         End Select
@@ -516,8 +516,8 @@ Public Class RadGrid
     End Sub
 
     Private Shared Sub RenderTemplateColumn(ByRef tableView As GridTableView, ByVal gridCol As GridColumn)
-        Dim tempalteCol As New GridTemplateColumn
-        With tempalteCol
+        Dim templateCol As New GridTemplateColumn
+        With templateCol
             .UniqueName = gridCol.ColumnName
             .DataField = gridCol.ColumnName
             .HeaderText = gridCol.HeaderText
@@ -530,7 +530,7 @@ Public Class RadGrid
             End If
         End With
 
-        tableView.Columns.Add(tempalteCol)
+        tableView.Columns.Add(templateCol)
     End Sub
 #End Region
 

@@ -71,7 +71,7 @@ Public Class editor_licensing_licenseCalculationBIS
         End With
 
         DoCalculation()
-        LodJS()
+        LoadJS()
 
     End Sub
 
@@ -119,7 +119,7 @@ Public Class editor_licensing_licenseCalculationBIS
 
     End Sub
 
-    Private Sub LodJS()
+    Private Sub LoadJS()
 
         Dim js As New StringBuilder()
         Dim crlf As String = Environment.NewLine
@@ -245,14 +245,14 @@ Public Class editor_licensing_licenseCalculationBIS
         Dim data As String = String.Format("cid:$('#{0}').val(), sid:$('#{1}').val()", dd_customers.ClientID, dd_schemes.ClientID)
         Dim jsSuccess As String = ""
         Dim jsError As String = ""
-        Dim jsMoreErrorInfo As New StringBuilder()
-        jsMoreErrorInfo.Append("if (data) {")
-        jsMoreErrorInfo.Append("  for (var i=0; i<data.length; i++) arrHardCopies.push({ y:data[i].Year, m:data[i].Month, guid:data[i].GUID })")
-        jsMoreErrorInfo.Append("}")
-        jsMoreErrorInfo.Append("doCalculation();")
+        Dim jsOnData As New StringBuilder()
+        jsOnData.Append("if (data) {")
+        jsOnData.Append("  for (var i=0; i<data.length; i++) arrHardCopies.push({ y:data[i].Year, m:data[i].Month, guid:data[i].GUID })")
+        jsOnData.Append("}")
+        jsOnData.Append("doCalculation();")
 
         js.AppendLine()
-        js.Append(HelpersObnorelPublic.jQuery.jQueryAjax(url, 10, data, jsMoreErrorInfo.ToString(), jsSuccess, jsError))
+        js.Append(HelpersObnorelPublic.jQuery.jQueryAjax(url, 10, data, jsOnData.ToString(), jsSuccess, jsError))
         js.AppendLine()
     End Sub
 

@@ -14,10 +14,10 @@ Public Class Profiles
 
             ' Only the first matching row of each type is used; a scheme with no match gets an
             ' empty string.
-            Dim dr As DataRow() = dtParams.Select(String.Format("Active=1 AND SchemeGUID='{0}' AND ParamsType={1}", drSchemes("GUID"), CInt(AutoprovLibs.v2.Enums.ParamsType.Apr)))
-            Dim dr2 As DataRow() = dtParams.Select(String.Format("Active=1 AND SchemeGUID='{0}' AND ParamsType={1}", drSchemes("GUID"), CInt(AutoprovLibs.v2.Enums.ParamsType.TaskConfig)))
-            If dr.Length > 0 Then sParamsApr = dr(0)("Params")
-            If dr2.Length > 0 Then sParamsTask = dr2(0)("Params")
+            Dim drApr As DataRow() = dtParams.Select(String.Format("Active=1 AND SchemeGUID='{0}' AND ParamsType={1}", drSchemes("GUID"), CInt(AutoprovLibs.v2.Enums.ParamsType.Apr)))
+            Dim drTask As DataRow() = dtParams.Select(String.Format("Active=1 AND SchemeGUID='{0}' AND ParamsType={1}", drSchemes("GUID"), CInt(AutoprovLibs.v2.Enums.ParamsType.TaskConfig)))
+            If drApr.Length > 0 Then sParamsApr = drApr(0)("Params")
+            If drTask.Length > 0 Then sParamsTask = drTask(0)("Params")
             oProfiles.Add(New AutoprovLibs.v2.Structures.AutoprovProfile(drSchemes, sParamsApr, sParamsTask))
         Next
 

@@ -325,8 +325,8 @@ Namespace AutoprovLibs.v2017
                     HelpersObnorelPublic.HTTP.ResponseBYTE(data, "data.xml", HelpersObnorelPublic.HTTP.ResponseType.file, System.Text.Encoding.UTF8)
                 End If
 
-                Dim enctypedData = AESCrypto.Encryption.Bytes2Bytes(data)
-                HelpersObnorelPublic.HTTP.ResponseBYTE(enctypedData, "data.exml", HelpersObnorelPublic.HTTP.ResponseType.file, System.Text.Encoding.UTF8)
+                Dim encryptedData = AESCrypto.Encryption.Bytes2Bytes(data)
+                HelpersObnorelPublic.HTTP.ResponseBYTE(encryptedData, "data.exml", HelpersObnorelPublic.HTTP.ResponseType.file, System.Text.Encoding.UTF8)
             End Sub
 
             Private Shared Function SetPhoneLicense(requestData As IncomingParams.Licenscing, phoneLicenses As List(Of Structures.LicenseCode), params As List(Of HelpersAutoprov.PhoneParams.AprParam)) As Response_Licensing.License
