@@ -22,11 +22,11 @@ site=$root/run/$name
 stop "$name"
 mkdir -p run
 
-dotnet build 003_part/src/App.vbproj -o run/build -v quiet -nologo
+dotnet build LicenseCalculation/src/App.vbproj -o run/build -v quiet -nologo
 dotnet build stubs/SignIn/SignIn.vbproj -o run/build -v quiet -nologo
 rm -rf "$site"
 mkdir -p "$site/bin"
-cp -r 002_HelpersAutoprov/web/. 003_part/web/. "$site/"
+cp -r HelpersAutoprov/web/. LicenseCalculation/web/. "$site/"
 cp stubs/SignIn/signin.ashx "$site/"
 cp /usr/share/javascript/jquery/jquery.min.js "$site/js/"
 cp run/build/*.dll "$site/bin/"
@@ -39,7 +39,7 @@ mysql -e "DROP DATABASE IF EXISTS autoprov_$name; CREATE DATABASE autoprov_$name
   CREATE USER IF NOT EXISTS 'autoprov'@'127.0.0.1' IDENTIFIED BY 'autoprov';
   GRANT ALL ON autoprov_$name.* TO 'autoprov'@'localhost';
   GRANT ALL ON autoprov_$name.* TO 'autoprov'@'127.0.0.1';"
-mysql "autoprov_$name" < 002_HelpersAutoprov/db/schema.sql
+mysql "autoprov_$name" < HelpersAutoprov/db/schema.sql
 
 # The web server: nginx in front of fastcgi-mono-server4.
 fport=$((port + 1000))
